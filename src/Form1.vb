@@ -12,8 +12,8 @@ Public Class Form1
             Dim m As String = ""
             For Each message In aNTFS.Errors
                 m &= message & vbCrLf
-                MsgBox(m)
             Next
+            MsgBox(m)
         Else
             MsgBox("No errors")
         End If
